@@ -32,9 +32,9 @@ Public Class CustomDateTimePicker
     '枠線・下側枠線描画
     Using g = Me.CreateGraphics()
       g.DrawRectangle(New Pen(BorderColor), 0, 0, Me.Width - 1, Me.Height - 1)
-      ' Draws over the bottom edge of the rectangle from x=1 to Width-3. With Width 100 that
-      ' covers x 1 to 97, so x 0, 98 and 99 stay in BorderColor.
-      g.DrawLine(New Pen(BottomBorderColor), 1, Me.Height - 1, Me.Width - 3, Me.Height - 1)
+      ' Draws over the bottom edge of the rectangle from x=1 to Width-2. With Width 100 that
+      ' covers x 1 to 98, so only the corners x 0 and 99 stay in BorderColor.
+      g.DrawLine(New Pen(BottomBorderColor), 1, Me.Height - 1, Me.Width - 2, Me.Height - 1)
     End Using
   End Sub
   'フォーカス時 背景色変更（オリジナル）
