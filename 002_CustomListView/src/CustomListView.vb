@@ -435,11 +435,11 @@ Public Class ComparerSize : Inherits ListViewItemComparer
     Public Overrides Function Compare(ByVal x As Object, ByVal y As Object) As Integer
         Dim listviewX As ListViewItem = CType(x, ListViewItem)
         Dim listviewY As ListViewItem = CType(y, ListViewItem)
-        ' Text that does not fit an Integer after removing commas counts as non-numeric, e.g.
-        ' "3,000,000,000". These early returns skip the order flip, so non-numeric rows stay after
-        ' numeric rows in both orders.
-        If Not (Integer.TryParse(listviewX.SubItems(column).Text.Replace(",", ""), Nothing)) Then Return 1
-        If Not (Integer.TryParse(listviewY.SubItems(column).Text.Replace(",", ""), Nothing)) Then Return -1
+        ' Text that does not fit a Long after removing commas counts as non-numeric, while
+        ' "3,000,000,000" is a number. These early returns skip the order flip, so non-numeric rows
+        ' stay after numeric rows in both orders.
+        If Not (Long.TryParse(listviewX.SubItems(column).Text.Replace(",", ""), Nothing)) Then Return 1
+        If Not (Long.TryParse(listviewY.SubItems(column).Text.Replace(",", ""), Nothing)) Then Return -1
         ' The difference is taken in Long and reduced with Sign, so the result is always -1, 0 or
         ' 1. Example: "1200" against "30" gives Sign(1170) = 1.
         Dim i As Integer = CInt(Math.Sign(CLng(listviewX.SubItems(column).Text) - CLng(listviewY.SubItems(column).Text)))
