@@ -22,7 +22,7 @@ Module Screen
         Settle()
         Dim bmp As New Bitmap(ctrl.Width, ctrl.Height)
         Using g = Graphics.FromImage(bmp)
-            g.CopyFromScreen(ctrl.PointToScreen(Point.Empty), Point.Empty, bmp.Size)
+            g.CopyFromScreen(ctrl.Parent.PointToScreen(ctrl.Location), Point.Empty, bmp.Size)
         End Using
         Return bmp
     End Function

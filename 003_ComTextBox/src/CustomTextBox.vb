@@ -185,7 +185,7 @@ Public Class CustomTextBox : Inherits TextBox
         mBeforeWord = sender.Text
         If Me._numberOnly Then
             If Not Me.Text = "" Then
-                Me.Text = mBeforeWord.Replace(",", "")
+                MyBase.Text = mBeforeWord.Replace(",", "")
             End If
         End If
 
@@ -198,6 +198,7 @@ Public Class CustomTextBox : Inherits TextBox
 
     Private Sub CustomTextBox_Validated(sender As Object, e As EventArgs) Handles Me.Validated
         Me.BackColor = Me.DefaultBackColor
+        mTextChangeFlg = (Me.Text <> mBeforeWord)
 
         If Me._numberOnly Then
             ' A single character is not reformatted here.
