@@ -156,6 +156,9 @@ Partial Public Class CustomComboBox
 
                 gr.FillRectangle(brBackground, rectDropDown)
                 gr.DrawRectangle(pnBorder, Rectangle.Ceiling(rectDropDown))
+                ' The button in ButtonColor with Marlett's down arrow ("6") in ButtonForeColor.
+                gr.FillRectangle(brButton, rectButton)
+                gr.DrawString("6", fntArrow, brButtonText, rectButton, New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center})
                 gr.DrawRectangle(pnBorder, Rectangle.Ceiling(rectButton))
 
                 ' Only DropDownList has its text drawn here; other styles leave the text to the
@@ -202,6 +205,9 @@ Partial Public Class CustomComboBox
 
                 gr.FillRectangle(brBackground, rectTextArea)
                 gr.DrawRectangle(pnBorder, Rectangle.Ceiling(rectTextArea))
+                ' The button in ButtonColor with Marlett's down arrow ("6") in ButtonForeColor.
+                gr.FillRectangle(brButton, rectButton)
+                gr.DrawString("6", fntArrow, brButtonText, rectButton, New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center})
                 gr.DrawRectangle(pnBorder, Rectangle.Ceiling(rectButton))
 
                 If (Me.DropDownStyle = ComboBoxStyle.DropDownList) Then
