@@ -76,6 +76,28 @@ Public Class CustomImageButton
 		
 	End Sub
 	
+	Private Sub CustomImageButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Click
+		
+		' As a button does: the containing form takes this result, so a dialog closes with it.
+		If Me.DialogResult <> System.Windows.Forms.DialogResult.None Then
+			
+			Me.FindForm().DialogResult = Me.DialogResult
+		End If
+		
+	End Sub
+	
+	Private Sub CustomImageButton_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.GotFocus
+		
+		Me.Invalidate()
+		
+	End Sub
+	
+	Private Sub CustomImageButton_LostFocus(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.LostFocus
+		
+		Me.Invalidate()
+		
+	End Sub
+	
 	Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
 		
 		Try
@@ -119,6 +141,17 @@ Public Class CustomImageButton
 				' With no image at all, the whole control is filled with BackColor.
 				e.Graphics.FillRectangle(New SolidBrush(Me.BackColor), 0, 0, Me.Width, Me.Height)
 			End If
+			
+			' ContentAlignment values are powers of two, four to a row: the exponent's column and row
+			' give the horizontal and vertical StringAlignment (Near, Center, Far).
+			Dim align As Integer = CInt(Math.Log(Me.TextAlign, 2))
+			Dim format As New StringFormat With {.Alignment = align Mod 4, .LineAlignment = align \ 4}
+			e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(Me.ForeColor), Me.ClientRectangle, format)
+			
+			If Me.Focused AndAlso Me.ShowFocusRect Then
+				
+				ControlPaint.DrawFocusRectangle(e.Graphics, Rectangle.Inflate(Me.ClientRectangle, -1, -1))
+			End If
 		Catch ex As Exception
 			
 			'NOP
@@ -127,6 +160,8 @@ Public Class CustomImageButton
 	End Sub
 	
 	Public Sub RefreshImage()
+		
+		Me.Invalidate()
 		
 	End Sub
 	
