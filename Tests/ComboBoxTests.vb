@@ -19,9 +19,7 @@ Public Class ComboBoxTests
 
     ' Pixels near the colour, so that the edges of smoothed text count too.
     Private Function Count(ByVal bmp As Bitmap, ByVal area As Rectangle, ByVal colour As Color) As Integer
-        Return (From x In Enumerable.Range(area.X, area.Width), y In Enumerable.Range(area.Y, area.Height)
-                Let c = bmp.GetPixel(x, y)
-                Where Math.Abs(CInt(c.R) - colour.R) + Math.Abs(CInt(c.G) - colour.G) + Math.Abs(CInt(c.B) - colour.B) < 100).Count()
+        Return Screen.Count(bmp, area, Function(c) Math.Abs(CInt(c.R) - colour.R) + Math.Abs(CInt(c.G) - colour.G) + Math.Abs(CInt(c.B) - colour.B) < 100)
     End Function
 
     ' Under Mono visual styles are off, so the text area is 121 - (16 + 2 + 1) = 102 wide and the button frame spans x 102 to 120.

@@ -28,8 +28,7 @@ Public Class ImageButtonTests
     End Function
 
     Private Function Dark(ByVal bmp As Bitmap, ByVal area As Rectangle) As Integer
-        Return (From x In Enumerable.Range(area.X, area.Width), y In Enumerable.Range(area.Y, area.Height)
-                Where bmp.GetPixel(x, y).GetBrightness() < 0.5).Count()
+        Return Count(bmp, area, Function(c) c.GetBrightness() < 0.5)
     End Function
 
     <Fact>

@@ -27,4 +27,9 @@ Module Screen
         Return bmp
     End Function
 
+    Public Function Count(ByVal bmp As Bitmap, ByVal area As Rectangle, ByVal match As Func(Of Color, Boolean)) As Integer
+        Return (From x In Enumerable.Range(area.X, area.Width), y In Enumerable.Range(area.Y, area.Height)
+                Where match(bmp.GetPixel(x, y))).Count()
+    End Function
+
 End Module
