@@ -62,6 +62,15 @@ Public Class ListViewTests
             Assert.Equal("Note", list.Columns(3).Text)
             Assert.Equal("▲Name", list.Columns(1).Text)
             Assert.Equal("Apple,Banana,Cherry,Date,Fig", Column(list, 1))
+
+            ' Set_ListView after columns go forgets the sorted column (asserted first: a stale one stops in Sorter's message box).
+            list.Sorter(2, CustomListView.CustomListView.gTypeSortAction.DoSort)
+            list.Columns.RemoveAt(3)
+            list.Columns.RemoveAt(2)
+            list.Set_ListView()
+            Assert.Null(list.ListViewCurrentColumn)
+            list.Sorter(0, CustomListView.CustomListView.gTypeSortAction.DoSort)
+            Assert.Equal("▼ID", list.Columns(0).Text)
         End Using
     End Sub
 

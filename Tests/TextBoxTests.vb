@@ -74,6 +74,11 @@ Public Class TextBoxTests
             box.Text = "15"
             box.SelectionStart = 1
             Assert.True(box.Press("-"c))
+            ' A sign and a point alone are no number: leaving the box keeps them.
+            box.Text = ""
+            box.SelectedText = "-."
+            box.LeaveBox()
+            Assert.Equal("-.", Shown(box))
         End Using
     End Sub
 
@@ -90,6 +95,11 @@ Public Class TextBoxTests
             box.LeaveBox()
             Assert.Equal(Color.White, box.BackColor)
             Assert.Equal("1,234,567.5", Shown(box))
+            ' A comma pasted after the point is stripped before the number is read, as the check reads it.
+            box.SelectAll()
+            box.SelectedText = "1.2,3"
+            box.LeaveBox()
+            Assert.Equal("1.23", box.Text)
         End Using
     End Sub
 

@@ -30,11 +30,11 @@ Public Class CustomDateTimePicker
   '常時 枠線描画
   Private Sub PaintBorder()
     '枠線・下側枠線描画
-    Using g = Me.CreateGraphics()
-      g.DrawRectangle(New Pen(BorderColor), 0, 0, Me.Width - 1, Me.Height - 1)
+    Using g = Me.CreateGraphics(), pnBorder As New Pen(BorderColor), pnBottom As New Pen(BottomBorderColor)
+      g.DrawRectangle(pnBorder, 0, 0, Me.Width - 1, Me.Height - 1)
       ' Draws over the bottom edge of the rectangle from x=1 to Width-2. With Width 100 that
       ' covers x 1 to 98, so only the corners x 0 and 99 stay in BorderColor.
-      g.DrawLine(New Pen(BottomBorderColor), 1, Me.Height - 1, Me.Width - 2, Me.Height - 1)
+      g.DrawLine(pnBottom, 1, Me.Height - 1, Me.Width - 2, Me.Height - 1)
     End Using
   End Sub
   'フォーカス時 背景色変更（オリジナル）
@@ -61,6 +61,7 @@ Public Class CustomDateTimePicker
       ' Drawing the bitmap onto itself through the remap table changes only pixels exactly equal
       ' to SystemColors.Window into FocusColor. All other pixels keep their color.
       graphics.DrawImage(Image, New Rectangle(0, 0, Image.Width, Image.Height), 0, 0, Image.Width, Image.Height, GraphicsUnit.Pixel, attr)
+      attr.Dispose()
     End Using
     ' The caller owns the returned bitmap and must dispose it.
     Return Image

@@ -60,8 +60,9 @@ Public Class CustomListView : Inherits ListView
     End Sub
     Public Sub Set_ListView()
         ' Call this after the columns are added and again whenever their count changes. It also
-        ' clears every remembered order.
+        ' clears every remembered order and the current column.
         ReDim mColumnsSortMemory(0 To Me.Columns.Count - 1)
+        Me.mListViewCurrentColumn = Nothing
     End Sub
     Public Property ListViewItemTag() As Integer
         Get

@@ -201,12 +201,12 @@ Public Class CustomTextBox : Inherits TextBox
         mTextChangeFlg = (Me.Text <> mBeforeWord)
 
         If Me._numberOnly Then
-            ' A single character is not reformatted here.
-            If 1 < Len(Me.Text) Then
+            ' A single character, or text that is not a number, is not reformatted here.
+            If 1 < Len(Me.Text) AndAlso Double.TryParse(Me.Text, Nothing) Then
                 If Me._thousandSeparator Then
                     ' This writes to MyBase.Text directly, so TextPropertyChanged is not raised by
                     ' this branch.
-                    MyBase.Text = String.Format("{0:#,0.####################}", Double.Parse(MyBase.Text))
+                    MyBase.Text = String.Format("{0:#,0.####################}", Double.Parse(Me.Text))
                 Else
                     Me.Text = Double.Parse(Me.Text)
                 End If
@@ -283,7 +283,10 @@ Public Class CustomTextBox : Inherits TextBox
             ' DrawRectangle covers width+1 by height+1 pixels, so the size is reduced by one to
             ' keep the border inside the control.
             rectangle = New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
-            graphic.DrawRectangle(New Pen(Me._borderColor), rectangle)
+            Using pen As New Pen(Me._borderColor)
+                graphic.DrawRectangle(pen, rectangle)
+            End Using
+            graphic.Dispose()
         End If
     End Sub
 

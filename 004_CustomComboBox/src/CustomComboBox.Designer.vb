@@ -8,6 +8,12 @@ Partial Class CustomComboBox
         Try
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
+                brBackground.Dispose()
+                brButton.Dispose()
+                brButtonText.Dispose()
+                brText.Dispose()
+                pnBorder.Dispose()
+                fntArrow.Dispose()
             End If
         Finally
             MyBase.Dispose(disposing)

@@ -158,7 +158,9 @@ Partial Public Class CustomComboBox
                 gr.DrawRectangle(pnBorder, Rectangle.Ceiling(rectDropDown))
                 ' The button in ButtonColor with Marlett's down arrow ("6") in ButtonForeColor.
                 gr.FillRectangle(brButton, rectButton)
-                gr.DrawString("6", fntArrow, brButtonText, rectButton, New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center})
+                Using fmtArrow As New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+                    gr.DrawString("6", fntArrow, brButtonText, rectButton, fmtArrow)
+                End Using
                 gr.DrawRectangle(pnBorder, Rectangle.Ceiling(rectButton))
 
                 ' Only DropDownList has its text drawn here; other styles leave the text to the
@@ -189,7 +191,9 @@ Partial Public Class CustomComboBox
                     Else
                         gr.DrawString(Me.Text, Me.Font, brText, rectText, sf)
                     End If
+                    sf.Dispose()
                 End If
+                gr.Dispose()
             Else
                 ' Without visual styles the layout differs: the text area, not the wider drop-down
                 ' rectangle, is filled, and the button covers the scroll bar width plus the border
@@ -207,7 +211,9 @@ Partial Public Class CustomComboBox
                 gr.DrawRectangle(pnBorder, Rectangle.Ceiling(rectTextArea))
                 ' The button in ButtonColor with Marlett's down arrow ("6") in ButtonForeColor.
                 gr.FillRectangle(brButton, rectButton)
-                gr.DrawString("6", fntArrow, brButtonText, rectButton, New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center})
+                Using fmtArrow As New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
+                    gr.DrawString("6", fntArrow, brButtonText, rectButton, fmtArrow)
+                End Using
                 gr.DrawRectangle(pnBorder, Rectangle.Ceiling(rectButton))
 
                 If (Me.DropDownStyle = ComboBoxStyle.DropDownList) Then
@@ -232,7 +238,9 @@ Partial Public Class CustomComboBox
                     Else
                         gr.DrawString(Me.Text, Me.Font, brText, rectText, sf)
                     End If
+                    sf.Dispose()
                 End If
+                gr.Dispose()
             End If
 
         End If

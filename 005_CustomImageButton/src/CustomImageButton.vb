@@ -139,14 +139,17 @@ Public Class CustomImageButton
 			Else
 				
 				' With no image at all, the whole control is filled with BackColor.
-				e.Graphics.FillRectangle(New SolidBrush(Me.BackColor), 0, 0, Me.Width, Me.Height)
+				Using brBack As New SolidBrush(Me.BackColor)
+					e.Graphics.FillRectangle(brBack, 0, 0, Me.Width, Me.Height)
+				End Using
 			End If
 			
 			' ContentAlignment values are powers of two, four to a row: the exponent's column and row
 			' give the horizontal and vertical StringAlignment (Near, Center, Far).
 			Dim align As Integer = CInt(Math.Log(Me.TextAlign, 2))
-			Dim format As New StringFormat With {.Alignment = align Mod 4, .LineAlignment = align \ 4}
-			e.Graphics.DrawString(Me.Text, Me.Font, New SolidBrush(Me.ForeColor), Me.ClientRectangle, format)
+			Using format As New StringFormat With {.Alignment = align Mod 4, .LineAlignment = align \ 4}, brText As New SolidBrush(Me.ForeColor)
+				e.Graphics.DrawString(Me.Text, Me.Font, brText, Me.ClientRectangle, format)
+			End Using
 			
 			If Me.Focused AndAlso Me.ShowFocusRect Then
 				
