@@ -259,7 +259,7 @@ Partial Public Class CustomComboBox
         Me.Text = ""
     End Sub
 
-    Private Sub CustomTextBox_Enter(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Enter
+    Private Sub CustomComboBox_Enter(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Enter
         mActiveComboBox = sender
         ' Capture the colour before ChangeBackColor runs, or the focus colour itself would be
         ' stored and Validated would restore it.
@@ -271,7 +271,7 @@ Partial Public Class CustomComboBox
         End If
     End Sub
 
-    Private Sub CustomTextBox_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Validated
+    Private Sub CustomComboBox_Validated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Validated
         ' Puts back the colour captured on Enter. If validation is cancelled, Validated is not
         ' raised and the focus colour stays.
         Me.BackColor = Me.DefaultBackColor
