@@ -262,7 +262,7 @@ Public Class CustomListView : Inherits ListView
 
                 Case WM_LBUTTONDOWN
                     ' Retrieve X (low word) and Y (high word) from LPARAM
-                    MouseLocation = New Point(CInt(m.LParam.ToInt32 And &HFFFF), CInt(m.LParam.ToInt32 >> 16))
+                    MouseLocation = New Point(m.LParam.ToInt32 And &HFFFF, m.LParam.ToInt32 >> 16)
 
                     ' Get the item that was clicked, if any
                     Dim clickedItem As ListViewItem = GetItemAt(MouseLocation.X, MouseLocation.Y)
@@ -306,7 +306,7 @@ Public Class CustomListView : Inherits ListView
                     Me.Focus()
                     '
                 Case WM_LBUTTONDBLCLK
-                    MouseLocation = New Point(CInt(m.LParam.ToInt32 And &HFFFF), CInt(m.LParam.ToInt32 >> 16))
+                    MouseLocation = New Point(m.LParam.ToInt32 And &HFFFF, m.LParam.ToInt32 >> 16)
                     Dim clickedItem As ListViewItem = GetItemAt(MouseLocation.X, MouseLocation.Y)
                     ' The double-clicked row becomes the only selection and the anchor before the
                     ' event is raised, so handlers see just that row selected.
@@ -443,7 +443,7 @@ Public Class ComparerSize : Inherits ListViewItemComparer
         If Not (Long.TryParse(listviewY.SubItems(column).Text.Replace(",", ""), Nothing)) Then Return -1
         ' The difference is taken in Long and reduced with Sign, so the result is always -1, 0 or
         ' 1. Example: "1200" against "30" gives Sign(1170) = 1.
-        Dim i As Integer = CInt(Math.Sign(CLng(listviewX.SubItems(column).Text) - CLng(listviewY.SubItems(column).Text)))
+        Dim i As Integer = Math.Sign(CLng(listviewX.SubItems(column).Text) - CLng(listviewY.SubItems(column).Text))
         If Me.OrderArrange Then
             i = i * -1
         End If
